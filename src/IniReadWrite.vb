@@ -10,7 +10,7 @@ Module IniReadWrite
     ByVal lpApplicationName As String, _
     ByVal lpKeyName As String, _
     <MarshalAs(UnmanagedType.VBByRefStr)> _
-    ByVal lpString As String, _
+    ByRef lpString As String, _
     ByVal lpFileName As String) As Integer
 
 
@@ -19,7 +19,7 @@ Module IniReadWrite
         ByVal lpKeyName As String, _
         ByVal lpDefault As String, _
         <MarshalAs(UnmanagedType.VBByRefStr)> _
-    ByVal lpReturnedString As String, _
+    ByRef lpReturnedString As String, _
     ByVal nSize As Integer, _
     ByVal lpFileName As String) As Integer
 

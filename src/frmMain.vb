@@ -88,14 +88,14 @@ Public Class frmMain
 
             'now unzip file
             Try
-                Unzip(Application.StartupPath & "\Update.zip", Application.StartupPath)
+                Unzip(Application.StartupPath & "\update.zip", Application.StartupPath)
                 Application.DoEvents()
 
                 Try
                     If Dir(Application.StartupPath & "\UpdateNew.zip") <> "" Then
                         Kill(Application.StartupPath & "\UpdateNew.zip")
                     End If
-                    Rename(Application.StartupPath & "\Update.zip", Application.StartupPath & "\UpdateNew.zip")
+                    Rename(Application.StartupPath & "\update.zip", Application.StartupPath & "\UpdateNew.zip")
                 Catch ex As Exception
 
                 End Try
@@ -176,7 +176,7 @@ Public Class frmMain
 
     ' returns True if sPath resolves to a location inside sFolderPath
     Private Function IsInsideFolder(ByVal sPath As String, ByVal sFolderPath As String) As Boolean
-        Dim sBase As String = Path.GetFullPath(sFolderPath).TrimEnd("\"c, "/"c) & "\"
+        Dim sBase As String = Path.GetFullPath(sFolderPath).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar
         Dim sFull As String = Path.GetFullPath(sPath)
         Return sFull.StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
     End Function
