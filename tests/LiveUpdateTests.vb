@@ -2,7 +2,7 @@ Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Sockets
 
-' Each test serves sServer with the stand-in update server of stubs/ and,
+' Each test serves sRoot/server with the stand-in update server of stubs/ and,
 ' where it runs the program, a copy of the built program in sApp.
 Public Class LiveUpdateTests
     Implements IDisposable
