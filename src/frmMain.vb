@@ -124,7 +124,7 @@ Public Class frmMain
     Private Sub Unzip(ByVal sFilePath As String, ByVal sInstallPath As String)
         ' check if the file zip is not exists
         If Dir(sFilePath) = "" Then
-            Exit Sub
+            Throw New FileNotFoundException("The update was not downloaded", sFilePath)
         End If
 
         ' if filename of the zip file is blank then exit sub
@@ -163,6 +163,7 @@ Public Class frmMain
 
                     'create the file with the temp path specified
                     iNewPathLen = MakeFile(theInputStream, theTempFilePath)
+                    theInputStream.Close()
                     Application.DoEvents()
                     Me.Refresh()
 

@@ -137,7 +137,12 @@ Public Class LiveUpdateTests
     End Sub
 
     <Fact>
-    Public Sub NotAZipLeavesMainIniUnwritten()
+    Public Sub FailedUpdateLeavesMainIniUnwritten()
+        ' no update.zip on the server: the download fails
+        File.WriteAllText(Path.Combine(sUpdate, "version.txt"), "2.0.1")
+        Assert.True(RunProgram("Return"))
+        Assert.False(File.Exists(Path.Combine(sApp, "Main.ini")))
+
         ServeUpdate("2.0.1", New Byte() {1, 2, 3})
         Assert.True(RunProgram("Return"))
         Assert.False(File.Exists(Path.Combine(sApp, "Main.ini")))
