@@ -13,10 +13,10 @@ Public Class frmMain
 
     Private URL_VERSION As String = "http://updates.example/smssender/update/version.txt"
 
-    Private URL_MESSAGE As String = "http://updates.example/smssender/update/update.zip"
+    Private URL_UPDATE As String = "http://updates.example/smssender/update/update.zip"
 
 
-    Private DIR_MESSAGE As String = Application.StartupPath.ToString
+    Private DIR_UPDATE As String = Application.StartupPath.ToString
 
     Private WithEvents _Downloader As WebFileDownloader
 
@@ -82,9 +82,9 @@ Public Class frmMain
 
         Try
             Dim theClient = New System.Net.WebClient
-            Dim theRequest As String = theClient.DownloadString(URL_VERSION)
+            Dim sVersion As String = theClient.DownloadString(URL_VERSION)
             _Downloader = New WebFileDownloader
-            _Downloader.DownloadFileWithProgress(URL_MESSAGE, DIR_MESSAGE.TrimEnd("\"c) & GetFileNameFromURL(URL_MESSAGE))
+            _Downloader.DownloadFileWithProgress(URL_UPDATE, DIR_UPDATE.TrimEnd("\"c) & GetFileNameFromURL(URL_UPDATE))
 
             'now unzip file
             Try
@@ -105,7 +105,7 @@ Public Class frmMain
                 Me.Close()
                 End
             End Try
-            IniReadWrite.INIWrite(Application.StartupPath & "\Main.ini", "Update", "version", theRequest)
+            IniReadWrite.INIWrite(Application.StartupPath & "\Main.ini", "Update", "version", sVersion)
 
             MsgBox(" تمت عملية تحديث البرنامج بنجاح ")
 
