@@ -57,9 +57,7 @@ Module IniReadWrite
         ' KeyName = Key name to write to
         ' TheValue = Value to write
         ' ==================================================================
-        Dim Result As Integer
-
-        Result = WritePrivateProfileString(SectionName, KeyName, _
+        WritePrivateProfileString(SectionName, KeyName, _
             TheValue, INIPath)
     End Sub
 End Module

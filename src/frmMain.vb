@@ -16,7 +16,7 @@ Public Class frmMain
     Private URL_UPDATE As String = "http://updates.example/smssender/update/update.zip"
 
 
-    Private DIR_UPDATE As String = Application.StartupPath.ToString
+    Private DIR_UPDATE As String = Application.StartupPath
 
     Private WithEvents _Downloader As WebFileDownloader
 
@@ -138,7 +138,6 @@ Public Class frmMain
         Dim theZipEntry As ZipEntry
         Dim theInputStream As Stream
         Dim theTempFilePath As String
-        Dim iNewPathLen As Long
 
         Application.DoEvents()
         Me.Refresh()
@@ -150,7 +149,7 @@ Public Class frmMain
             If Not theZipEntry.IsDirectory Then
 
                 'define where to save the unzipped file, I leave the structure
-                theTempFilePath = sInstallPath & "\" & theZipEntry.Name.ToString.Replace("/", "\")
+                theTempFilePath = sInstallPath & "\" & theZipEntry.Name.Replace("/", "\")
 
                 ' only extract entries that stay inside the install folder
                 If IsInsideFolder(theTempFilePath, sInstallPath) Then
@@ -162,7 +161,7 @@ Public Class frmMain
                     Call MakeFolders(theZipEntry.Name, sInstallPath)
 
                     'create the file with the temp path specified
-                    iNewPathLen = MakeFile(theInputStream, theTempFilePath)
+                    MakeFile(theInputStream, theTempFilePath)
                     theInputStream.Close()
                     Application.DoEvents()
                     Me.Refresh()
